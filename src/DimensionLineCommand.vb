@@ -166,7 +166,7 @@ Public Class DimensionLineCommand
                                     HS_Align_Dim.XLine2Point = HS_Line.EndPoint
                                     HS_Align_Dim.DimLinePoint = HS_Line.EndPoint
 
-                                    HS_Align_Dim.DimensionStyle = HS_ThisDrawing.Dimstyle
+                                    HS_Align_Dim.DimensionStyle = HS_DimSTbl(HS_dimstylelinename)
                                     HS_Align_Dim.Layer = Dim_layr_name
                                     HS_Length_Counter += 1
                                     HS_BlkMdlSpc.AppendEntity(HS_Align_Dim)
