@@ -39,15 +39,15 @@ Public Class DimensionLineCommand
 
             Using HS_Trans As Transaction = HS_ThisDrawing.TransactionManager.StartTransaction()
                 '----------------------Make new Layer-----------------------------------
-                Dim BD1_AcLyrTbl As LayerTable = HS_Trans.GetObject(HS_ThisDrawing.LayerTableId, OpenMode.ForRead)
+                Dim HS_LyrTbl As LayerTable = HS_Trans.GetObject(HS_ThisDrawing.LayerTableId, OpenMode.ForRead)
                 Dim Dim_layr_name As String = "HS Dimension Line"
-                If BD1_AcLyrTbl.Has(Dim_layr_name) = False Then
-                    Dim BD1_AcLyrTblRec As New LayerTableRecord
-                    BD1_AcLyrTblRec.Color = Color.FromColorIndex(ColorMethod.ByAci, 5)
-                    BD1_AcLyrTblRec.Name = Dim_layr_name
-                    BD1_AcLyrTbl.UpgradeOpen()
-                    BD1_AcLyrTbl.Add(BD1_AcLyrTblRec)
-                    HS_Trans.AddNewlyCreatedDBObject(BD1_AcLyrTblRec, True)
+                If HS_LyrTbl.Has(Dim_layr_name) = False Then
+                    Dim HS_LyrTblRec As New LayerTableRecord
+                    HS_LyrTblRec.Color = Color.FromColorIndex(ColorMethod.ByAci, 5)
+                    HS_LyrTblRec.Name = Dim_layr_name
+                    HS_LyrTbl.UpgradeOpen()
+                    HS_LyrTbl.Add(HS_LyrTblRec)
+                    HS_Trans.AddNewlyCreatedDBObject(HS_LyrTblRec, True)
                 End If
 
                 Dim TextStyle_bkup = Application.GetSystemVariable("TEXTSTYLE")
@@ -154,9 +154,9 @@ Public Class DimensionLineCommand
 
                 If HS_selRes.Status = PromptStatus.OK Then
                     Dim HS_selectionset As SelectionSet = HS_selRes.Value
-                    For Each HS_ObjID As SelectedObject In HS_selectionset
-                        If Not IsDBNull(HS_ObjID) Then
-                            Dim HS_Dim_Ent As Entity = HS_Trans.GetObject(HS_ObjID.ObjectId, OpenMode.ForRead)
+                    For Each HS_SelObj As SelectedObject In HS_selectionset
+                        If Not IsDBNull(HS_SelObj) Then
+                            Dim HS_Dim_Ent As Entity = HS_Trans.GetObject(HS_SelObj.ObjectId, OpenMode.ForRead)
                             If TypeOf HS_Dim_Ent Is Line Then
                                 Dim HS_Line As Line = TryCast(HS_Dim_Ent, Line)
                                 If HS_Line.Length >= Length_Limitation_number Then
