@@ -63,13 +63,11 @@ Public Class DimensionLineCommand
                     HS_TextStyleTblRecord.XScale = 0.8
 
                     Try
-                        Dim HS_THFont As New Autodesk.AutoCAD.GraphicsInterface.FontDescriptor("Courier New", False, False, 0, 0)
-                        HS_TextStyleTblRecord.Font = HS_THFont
+                        HS_TextStyleTblRecord.Font = New Autodesk.AutoCAD.GraphicsInterface.FontDescriptor("Courier New", False, False, 0, 0)
 
                     Catch HS_ex_HSTST As Autodesk.AutoCAD.Runtime.Exception
                         HS_adoc.Editor.WriteMessage(vbLf & "Font Courier New Not Found, HS DimLine TextStyle made with Times New Roman font" & vbLf)
-                        Dim HS_THFont As New Autodesk.AutoCAD.GraphicsInterface.FontDescriptor("Times New Roman", False, False, 0, 0)
-                        HS_TextStyleTblRecord.Font = HS_THFont
+                        HS_TextStyleTblRecord.Font = New Autodesk.AutoCAD.GraphicsInterface.FontDescriptor("Times New Roman", False, False, 0, 0)
 
                     End Try
 
@@ -117,7 +115,7 @@ Public Class DimensionLineCommand
 
                 End If
                 '------------------------------------- Define Length limitation--------------------------------------------
-                Dim Length_Limitation As New PromptKeywordOptions([String].Empty)
+                Dim Length_Limitation As New PromptKeywordOptions(String.Empty)
                 Length_Limitation.Message = vbLf & "Length limitation: "
                 Length_Limitation.Keywords.Add("SpecificLength")
                 Length_Limitation.Keywords.Add("All")
