@@ -14,8 +14,8 @@ Public Module Host
         Dim database As New Database()
         If args.Length > 1 Then
             For Each row In File.ReadLines(args(1)).Where(Function(r) r.Trim() <> "")
-                Dim n = row.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()
-                database.ModelSpace.Entities.Add(New Line With {.StartPoint = New Point3d(n(0), n(1), n(2)), .EndPoint = New Point3d(n(3), n(4), n(5))})
+                Dim coordinates = row.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()
+                database.ModelSpace.Entities.Add(New Line With {.StartPoint = New Point3d(coordinates(0), coordinates(1), coordinates(2)), .EndPoint = New Point3d(coordinates(3), coordinates(4), coordinates(5))})
             Next
         End If
         Core.Application.DocumentManager.MdiActiveDocument = New Document(database)
